@@ -239,5 +239,29 @@ Partial Public Class OmniPage
 
     End Sub
 
+    ''' <summary>
+    ''' Stores one recognised paragraph as a spot. Query failures are logged with ADOErrors, and
+    ''' exceptions are logged instead of thrown.
+    ''' </summary>
+    Private Shared Sub UpdateSpots(ByVal CatalogID As Integer, ByVal PageNo As Integer, ByVal X1 As Integer, ByVal Y1 As Integer, ByVal X2 As Integer, ByVal Y2 As Integer, ByVal Text As String)
+
+        'get a db connection
+        Dim objDB As New LiveDBLayer.DBLayer
+
+        Dim sqlQuery As String = "INSERT INTO Spots (CatalogID, PageNo, X1, Y1, X2, Y2, Text) VALUES ($1, $2, $3, $4, $5, $6, $7)"
+        Try
+            If objDB.ExecuteQuery(sqlQuery, CatalogID, PageNo, X1, Y1, X2, Y2, Text) = False Then
+                LogEntry("Unable to Execute Query " & sqlQuery & " - " & objDB.ADOErrors, LogLevel.LowLevelLog)
+            End If
+
+            If Not objDB.Connection Is Nothing Then
+                objDB.Connection.Dispose()
+            End If
+        Catch ex As Exception
+            LogEntry("Update Spots - " & ex.Message, LogLevel.LowLevelLog)
+        End Try
+        objDB = Nothing
+
+    End Sub
 
 End Class
