@@ -4,7 +4,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 export DEBIAN_FRONTEND=noninteractive
 apt-get update
-apt-get install -y mono-devel libgdiplus tesseract-ocr tesseract-ocr-eng postgresql-15 fonts-dejavu-core
+apt-get install -y mono-devel libgdiplus tesseract-ocr tesseract-ocr-eng postgresql-15
 pg_isready -q || pg_ctlcluster 15 main start
 until pg_isready -q; do sleep 1; done
 su postgres -c "psql -tAc \"SELECT 1 FROM pg_roles WHERE rolname='ocrjpg'\"" | grep -q 1 ||
