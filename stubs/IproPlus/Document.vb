@@ -22,7 +22,7 @@ Public Class Document
     End Sub
 
     ''' <summary>
-    ''' The tsv rows of tesseract's reading of the file, split into columns: level, page_num,
+    ''' The tsv rows of tesseract's reading of the file, without its header. Their columns: level, page_num,
     ''' block_num, par_num, line_num, word_num, left, top, width, height, conf, text.
     ''' </summary>
     Friend Function Rows() As String()
