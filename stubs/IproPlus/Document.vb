@@ -7,7 +7,7 @@ Public Class Document
 
     Public ReadOnly Pages As New List(Of Page)
     Private strFileName As String
-    Private strRows() As String
+    Private strRows()() As String
 
     ''' <summary>
     ''' Throws when the file is missing or is no image.
@@ -22,10 +22,11 @@ Public Class Document
     End Sub
 
     ''' <summary>
-    ''' The tsv rows of tesseract's reading of the file, without its header. Their columns: level, page_num,
-    ''' block_num, par_num, line_num, word_num, left, top, width, height, conf, text.
+    ''' The tsv rows of tesseract's reading of the file, without its header, split into their
+    ''' columns: level, page_num, block_num, par_num, line_num, word_num, left, top, width, height,
+    ''' conf, text.
     ''' </summary>
-    Friend Function Rows() As String()
+    Friend Function Rows() As String()()
         If strRows Is Nothing Then
             Dim objStart As New ProcessStartInfo("tesseract", """" & strFileName & """ stdout tsv")
             objStart.UseShellExecute = False
@@ -36,7 +37,7 @@ Public Class Document
                 If objProcess.ExitCode <> 0 Then
                     Throw New InvalidOperationException("tesseract failed on " & strFileName & " with exit code " & objProcess.ExitCode)
                 End If
-                strRows = strOutput.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Skip(1).ToArray()
+                strRows = strOutput.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Skip(1).Select(Function(r) r.Split(vbTab(0))).ToArray()
             End Using
         End If
         Return strRows

@@ -16,7 +16,7 @@ Public Class Page
     ''' Takes this page's rows of tesseract's reading of the file.
     ''' </summary>
     Public Sub Recognize()
-        strRows = objDocument.Rows().Select(Function(r) r.Split(vbTab(0))).Where(Function(c) c(1) = CStr(intPageNum)).ToArray()
+        strRows = objDocument.Rows().Where(Function(c) c(1) = CStr(intPageNum)).ToArray()
     End Sub
 
     ''' <summary>
@@ -42,8 +42,9 @@ Public Class Page
                     xmlLine = New XElement("ln")
                     xmlPara.Add(xmlLine)
                 Case "5"
-                    If c.Length > 11 AndAlso c(11).Trim() <> "" Then
-                        xmlLine.Add(New XElement("wd", If(blnFirstWord, "", " ") & c(11).Trim()))
+                    Dim strWord As String = c(11).Trim()
+                    If strWord <> "" Then
+                        xmlLine.Add(New XElement("wd", If(blnFirstWord, "", " ") & strWord))
                         blnFirstWord = False
                     End If
             End Select
