@@ -11,12 +11,12 @@ Module OCRJPG
     ''' </summary>
     Public Sub Main()
         Dim reader As New AppSettingsReader()
+        Dim strGUID As String = Nothing
 
 
         Try
 
             Dim intBatchSize As Integer
-            Dim strGUID As String
             Dim strFileName As String
             Dim strCatalogID As String
 
@@ -43,8 +43,8 @@ Module OCRJPG
 
             'get the batchsize
             If My.Application.CommandLineArgs.Count > 3 Then
-                ' The text is converted implicitly. A non-numeric value throws and is only logged
-                ' below, so the job is marked neither Finished nor Error.
+                ' The text is converted implicitly. A non-numeric value throws, and the catch
+                ' below logs it and marks the job Error.
                 intBatchSize = My.Application.CommandLineArgs(3)
             Else
                 ' Page numbering then starts at 1.
@@ -66,6 +66,7 @@ Module OCRJPG
 
         Catch ex As Exception
             LogEntry(ex.Message, LogLevel.LowLevelLog)
+            UpdateJob(strGUID, True)
 
         End Try
 

@@ -48,7 +48,7 @@ Partial Public Class OmniPage
         Dim xmlNode2 As XmlNode
         Dim strTempXMLFileName As String
         ' One temporary XML name is made per call and reused for each page, then deleted after
-        ' that page.
+        ' that page, or when a page fails.
         strTempXMLFileName = System.Guid.NewGuid.ToString & ".xml"
         ' Offset is raised before each page, so the first page is numbered PageNo. PageNo 5 with
         ' three pages gives 5, 6 and 7.
@@ -187,14 +187,15 @@ Partial Public Class OmniPage
 
 
                 LogEntry("Page " & Offset & " - " & (Now - dateStart).ToString, LogLevel.LowLevelLog)
-                ' The percent is (Offset + total) / (2 * total), so it always starts above 50.
-                ' With PageNo 1 and two pages it reports 75, then 100. CurrentPage receives the
-                ' page count.
-                UpdateJob(GUID, intTotalPages, Offset + intTotalPages, intTotalPages * 2)
+                ' The percent is (pages done + total) / (2 * total), so it always starts above 50.
+                ' With two pages it reports 75, then 100, whatever PageNo is. CurrentPage receives
+                ' the number of the page just processed.
+                UpdateJob(GUID, Offset, Offset - PageNo + 1 + intTotalPages, intTotalPages * 2)
             Next
 
         Catch ex As Exception
             LogEntry(ex.Message, LogLevel.LowLevelLog)
+            File.Delete(AppPath() & strTempXMLFileName)
             Return False
 
         End Try

@@ -52,7 +52,7 @@ Public Class JobTests
         Dim tempFiles = Directory.GetFiles(ExeFolder, "*-*-*-*-*.xml")
         Dim job = RunJob(Pages, catalogID, "5")
 
-        Assert.Equal({"Finished", 100.0F, 2}, job.Take(3).ToArray())
+        Assert.Equal({"Finished", 100.0F, 6}, job.Take(3).ToArray())
         Dim spots = Query("SELECT PageNo, X1, Y1, X2, Y2, Text FROM Spots WHERE CatalogID = $1 ORDER BY PageNo, Y1", CInt(catalogID))
         Assert.Equal({5, 5, 6}, spots.Select(Function(s) CInt(s(0))).ToArray())
         Assert.Equal("Page one starts with a paragraph about winter roads.", spots(0)(5))
