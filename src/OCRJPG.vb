@@ -16,7 +16,7 @@ Module OCRJPG
 
         Try
 
-            Dim intBatchSize As Integer
+            Dim intFirstPage As Integer
             Dim strFileName As String
             Dim strCatalogID As String
 
@@ -41,14 +41,14 @@ Module OCRJPG
                 Return
             End If
 
-            'get the batchsize
+            'fourth is the first page number
             If My.Application.CommandLineArgs.Count > 3 Then
                 ' The text is converted implicitly. A non-numeric value throws, and the catch
                 ' below logs it and marks the job Error.
-                intBatchSize = My.Application.CommandLineArgs(3)
+                intFirstPage = My.Application.CommandLineArgs(3)
             Else
                 ' Page numbering then starts at 1.
-                intBatchSize = 1
+                intFirstPage = 1
             End If
 
             'now that we have all the variables
@@ -56,7 +56,7 @@ Module OCRJPG
             LogEntry(strCatalogID, LogLevel.LowLevelLog)
 
             ' True marks the job Finished and False marks it Error. Both set StatusPercent to 100.
-            If OmniPage.ProcessDocument(strGUID, strFileName, strCatalogID, intBatchSize) Then
+            If OmniPage.ProcessDocument(strGUID, strFileName, strCatalogID, intFirstPage) Then
                 'Okay
                 UpdateJob(strGUID, False)
 
