@@ -50,9 +50,9 @@ Partial Public Class OmniPage
         ' One temporary XML name is made per call and reused for each page, then deleted after
         ' that page, or when a page fails.
         strTempXMLFileName = System.Guid.NewGuid.ToString & ".xml"
-        ' Offset is raised before each page, so the first page is numbered PageNo. PageNo 5 with
-        ' three pages gives 5, 6 and 7.
-        Dim Offset As Integer = PageNo - 1
+        ' intCurrentPage is raised before each page, so the first page is numbered PageNo. PageNo 5
+        ' with three pages gives 5, 6 and 7.
+        Dim intCurrentPage As Integer = PageNo - 1
 
 
         Try
@@ -75,7 +75,7 @@ Partial Public Class OmniPage
             Dim intTotalPages As Integer
             intTotalPages = doc.Pages.Count
             For Each page As IproPlus.Page In doc.Pages
-                Offset = Offset + 1
+                intCurrentPage = intCurrentPage + 1
                 intOffsetX = 0
                 intOffsetY = 0
                 dateStart = Now
@@ -177,7 +177,7 @@ Partial Public Class OmniPage
                     intY2 = Int(xmlParentNode.Attributes("b").Value / intMaxY * intHeight) + intOffsetY
 
                     ' A CatalogID that is not a number throws here and fails the whole document.
-                    UpdateSpots(CInt(CatalogID), Offset, intX1, intY1, intX2, intY2, strConvertedText)
+                    UpdateSpots(CInt(CatalogID), intCurrentPage, intX1, intY1, intX2, intY2, strConvertedText)
                 Next
 
 
@@ -186,11 +186,11 @@ Partial Public Class OmniPage
                 File.Delete(AppPath() & strTempXMLFileName)
 
 
-                LogEntry("Page " & Offset & " - " & (Now - dateStart).ToString, LogLevel.LowLevelLog)
+                LogEntry("Page " & intCurrentPage & " - " & (Now - dateStart).ToString, LogLevel.LowLevelLog)
                 ' The percent is (pages done + total) / (2 * total), so it always starts above 50.
                 ' With two pages it reports 75, then 100, whatever PageNo is. CurrentPage receives
                 ' the number of the page just processed.
-                UpdateJob(GUID, Offset, Offset - PageNo + 1 + intTotalPages, intTotalPages * 2)
+                UpdateJob(GUID, intCurrentPage, intCurrentPage - PageNo + 1 + intTotalPages, intTotalPages * 2)
             Next
 
         Catch ex As Exception
